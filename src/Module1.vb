@@ -313,7 +313,7 @@ Module Module1
 
         Dim ExifTag As Tag
         Dim Ktag As Short = 0
-        Dim BSeek(20) As Byte
+        Dim BSeek(18) As Byte
         FileOpen(1, FName, OpenMode.Binary)
         '1.JPEG
         FileGet(1, Xc.Value, 7)
