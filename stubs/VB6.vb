@@ -5,11 +5,11 @@ Namespace Global.Microsoft.VisualBasic.Compatibility.VB6
     ''' A string that always holds exactly the length it was made with: padded with spaces or cut.
     ''' </summary>
     Public Class FixedLengthString
-        Private ReadOnly Length As Integer
+        Private ReadOnly Size As Integer
         Private Text As String
 
         Public Sub New(ByVal length As Integer)
-            Me.Length = length
+            Size = length
             Value = ""
         End Sub
 
@@ -18,7 +18,7 @@ Namespace Global.Microsoft.VisualBasic.Compatibility.VB6
                 Return Text
             End Get
             Set(ByVal value As String)
-                Text = Left(value & Space(Length), Length)
+                Text = Left(value & Space(Size), Size)
             End Set
         End Property
     End Class
