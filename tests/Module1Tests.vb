@@ -45,8 +45,9 @@ Public Class Module1Tests
     Private Shared ReadOnly JfifSegment As Byte() = {&HFF, &HE0, 0, 16, &H4A, &H46, &H49, &H46, 0, 1, 1, 0, 0, 1, 0, 1, 0, 0}
 
     Private Shared Function Save(Name As String, Bytes As Byte()) As String
-        File.WriteAllBytes(Path.Combine(Folder, Name), Bytes)
-        Return Path.Combine(Folder, Name).Replace("/", "\")
+        Dim Target = Path.Combine(Folder, Name)
+        File.WriteAllBytes(Target, Bytes)
+        Return Target.Replace("/", "\")
     End Function
 
     Private Shared Function NoExif() As String
