@@ -10,10 +10,11 @@ Public Class Module1Tests
     ''' <summary>
     ''' Writes a small JPEG whose Exif APP1 segment is in byte order Order ("II" or "MM"): IFD0 holds
     ''' DateTime (0x132) and, with Gps, the GPS IFD pointer (0x8825) to GPSLatitude (2) and
-    ''' GPSLongitude (4) at 43° 3' 43.56" N, 141° 21' 15.84" E. Jfif puts a JFIF APP0 segment first.
+    ''' GPSLongitude (4) at 43° 3' 43.56" N, 141° 21' 15.84" E. Jfif puts a JFIF APP0 segment first,
+    ''' and Pad puts that many bytes before the date.
     ''' Returns the path with "\".
     ''' </summary>
-    Private Shared Function Photo(Name As String, Order As String, Optional Gps As Boolean = True, Optional Jfif As Boolean = False) As String
+    Private Shared Function Photo(Name As String, Order As String, Optional Gps As Boolean = True, Optional Jfif As Boolean = False, Optional Pad As Integer = 0) As String
         Dim T As New List(Of Byte)(Text.Encoding.ASCII.GetBytes(Order))
         Dim Put = Sub(V As Long, Size As Integer)
                       Dim B = BitConverter.GetBytes(V).Take(Size).ToArray()
@@ -21,11 +22,12 @@ Public Class Module1Tests
                       T.AddRange(B)
                   End Sub
         Dim N = If(Gps, 2, 1)
-        Dim DateAt = 14 + N * 12, GpsAt = DateAt + 20
+        Dim DateAt = 14 + N * 12 + Pad, GpsAt = DateAt + 20
         Put(42, 2) : Put(8, 4) : Put(N, 2)
         Put(&H132, 2) : Put(2, 2) : Put(20, 4) : Put(DateAt, 4)
         If Gps Then Put(&H8825, 2) : Put(4, 2) : Put(1, 4) : Put(GpsAt, 4)
         Put(0, 4)
+        T.AddRange(New Byte(Pad - 1) {})
         T.AddRange(Text.Encoding.ASCII.GetBytes("2024:05:01 10:20:30" & vbNullChar))
         If Gps Then
             Put(2, 2) : Put(2, 2) : Put(5, 2) : Put(3, 4) : Put(GpsAt + 30, 4)
@@ -50,6 +52,11 @@ Public Class Module1Tests
         Return Target.Replace("/", "\")
     End Function
 
+    ''' <summary>A photo cut short at 30 bytes, inside its first IFD entry.</summary>
+    Private Shared Function Cut() As String
+        Return Save("cut.jpg", File.ReadAllBytes(Photo("whole.jpg", "II").Replace("\", "/")).Take(30).ToArray())
+    End Function
+
     Private Shared Function NoExif() As String
         Return Save("jfif-only.jpg", New Byte() {&HFF, &HD8}.Concat(JfifSegment).Concat(New Byte() {&HFF, &HD9}).ToArray())
     End Function
@@ -58,10 +65,13 @@ Public Class Module1Tests
     Sub PhotoGivesPoleNumber()
         Assert.Equal("414278-165646", JPG電柱No(Photo("ii.jpg", "II")))
         Assert.Equal("414278-165646", JPG電柱No(Photo("mm.jpg", "MM")))
+        Assert.Equal("414278-165646", JPG電柱No(Photo("far.jpg", "MM", Pad:=33000)))
     End Sub
 
     <Fact>
     Sub PoleNumberWithoutExifGpsOrPath()
+        ' A photo that can't be read must not leave file number 1 open for the next one.
+        Assert.ThrowsAny(Of Exception)(Function() JPG電柱No(Cut()))
         Assert.Equal("GPS情報なし", JPG電柱No(NoExif()))
         Assert.Equal("Exif-GPS情報なし", JPG電柱No(Photo("nogps.jpg", "II", Gps:=False)))
         Assert.Equal("", JPG電柱No("a.jpg"))
@@ -71,11 +81,13 @@ Public Class Module1Tests
     Sub PhotoGivesShootingDate()
         Assert.Equal("2024/05/01 10:20:30", JPG撮影日時(Photo("ii.jpg", "II")))
         Assert.Equal("2024/05/01 10:20:30", JPG撮影日時(Photo("mm.jpg", "MM")))
+        Assert.Equal("2024/05/01 10:20:30", JPG撮影日時(Photo("far.jpg", "MM", Pad:=33000)))
         Assert.Equal("2024/05/01 10:20:30", JPG撮影日時(Photo("jfif.jpg", "MM", Jfif:=True)))
     End Sub
 
     <Fact>
     Sub ShootingDateWithoutExifOrPath()
+        Assert.ThrowsAny(Of Exception)(Function() JPG撮影日時(Cut()))
         Dim P = NoExif()
         Assert.Equal(CStr(File.GetLastWriteTime(P.Replace("\", "/"))), JPG撮影日時(P))
         Assert.Equal("", JPG撮影日時("a.jpg"))
