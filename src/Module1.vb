@@ -172,9 +172,7 @@ Module Module1
     End Function
 
     Public Function JPG電柱No(ByRef FName As String) As String
-        Dim Fl As Boolean
-        Fl = InStr(FName, "\") = 0
-        If Fl = True Then
+        If InStr(FName, "\") = 0 Then
             JPG電柱No = ""
             Exit Function
         End If
@@ -298,9 +296,7 @@ Module Module1
 
     End Function
     Public Function JPG撮影日時(ByRef FName As String) As String
-        Dim Fl As Boolean
-        Fl = InStr(FName, "\") = 0
-        If Fl = True Then
+        If InStr(FName, "\") = 0 Then
             JPG撮影日時 = ""
             Exit Function
         End If
