@@ -61,8 +61,7 @@ Module Module1
     Public Function CBLB_Int(ByRef Dt As Short) As Short
         Dim G As New VB6.FixedLengthString(4)
         G.Value = Right("000" & Hex(Dt), 4)
-        Dim G2 As String = "&H" & Right(G.Value, 2) & Left(G.Value, 2)
-        CBLB_Int = Val(G2)
+        CBLB_Int = Val("&H" & Right(G.Value, 2) & Left(G.Value, 2))
     End Function
     ''' <summary>
     ''' Reverses all four bytes, e.g. &amp;H12345678 becomes &amp;H78563412.
@@ -70,8 +69,7 @@ Module Module1
     Public Function CBLB_Long(ByRef Dt As Integer) As Integer
         Dim G As New VB6.FixedLengthString(8)
         G.Value = Right("0000000" & Hex(Dt), 8)
-        Dim G2 As String = "&H" & Mid(G.Value, 7, 2) & Mid(G.Value, 5, 2) & Mid(G.Value, 3, 2) & Mid(G.Value, 1, 2)
-        CBLB_Long = Convert.ToInt32(Mid(G2, 3), 16)
+        CBLB_Long = Convert.ToInt32(Mid(G.Value, 7, 2) & Mid(G.Value, 5, 2) & Mid(G.Value, 3, 2) & Mid(G.Value, 1, 2), 16)
 
     End Function
     ''' <summary>
@@ -146,11 +144,8 @@ Module Module1
         Px = Px * 10 - Int(Px * 10)
         Sha(4) = Int(Px * 100)
 
-        Dim Ka2 As String = Ka(0) & Sha(0) & Ka(1) & Sha(1) & Ka(2) & Sha(2)
-        HTX = Val(Ka2)
-        Dim Ka3 As String = HTX & "-" & Ka(3) & Sha(3) & VB6.Format(Ka(4), "00") & VB6.Format(Sha(4), "00")
-
-        DentyuNo = Ka3
+        HTX = Val(Ka(0) & Sha(0) & Ka(1) & Sha(1) & Ka(2) & Sha(2))
+        DentyuNo = HTX & "-" & Ka(3) & Sha(3) & VB6.Format(Ka(4), "00") & VB6.Format(Sha(4), "00")
 
     End Function
     Public Function 世界座標変換Y(ByRef Y As Double, ByRef X As Double) As Double
