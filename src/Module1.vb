@@ -174,7 +174,6 @@ Module Module1
         Dim Xc As New VB6.FixedLengthString(4)
         Dim Yc As New VB6.FixedLengthString(2)
         JPG電柱No = "GPS情報なし"
-        Dim ByteData(3) As Byte
         Dim JPG(1), JPG2(1) As Double
         Dim Ibuf(5) As Integer
         Dim ExifPointer As Integer = 0
@@ -300,9 +299,6 @@ Module Module1
         Dim IX As Integer = 0
         JPG撮影日時 = "情報なし"
         Dim Tgx As Short
-        Dim ByteData(3) As Byte
-        Dim JPG(1), JPG2(1) As Double
-        Dim Ibuf(5) As Integer
         Dim ExifPointer As Integer = 0
 
         Dim ExifTag As Tag
