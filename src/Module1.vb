@@ -221,11 +221,11 @@ Module Module1
                     Next
                 End If
                 If B3 > 0 Then
-                    FileGet(1, Ibuf, 13 + B3, )
+                    FileGet(1, Ibuf, 13 + B3)
                     ' Three rationals give degrees, minutes and seconds, e.g. 35/1 + 30/1/60 +
                     ' 1500/100/3600 = 35.5042.
                     JPG(0) = Ibuf(0) / Ibuf(1) + Ibuf(2) / Ibuf(3) / 60 + Ibuf(4) / Ibuf(5) / 3600
-                    FileGet(1, Ibuf, 13 + B1, )
+                    FileGet(1, Ibuf, 13 + B1)
                     JPG2(0) = Ibuf(0) / Ibuf(1) + Ibuf(2) / Ibuf(3) / 60 + Ibuf(4) / Ibuf(5) / 3600
                 Else
                     FileClose(1)
@@ -263,13 +263,13 @@ Module Module1
                     Next
                 End If
                 If B3 > 0 Then
-                    FileGet(1, Ibuf, 13 + B3, )
+                    FileGet(1, Ibuf, 13 + B3)
                     For K = 0 To 5
                         Ibuf(K) = CBLB_Long(Ibuf(K))
                     Next
 
                     JPG(0) = Ibuf(0) / Ibuf(1) + Ibuf(2) / Ibuf(3) / 60 + Ibuf(4) / Ibuf(5) / 3600
-                    FileGet(1, Ibuf, 13 + B1, )
+                    FileGet(1, Ibuf, 13 + B1)
                     For K = 0 To 5
                         Ibuf(K) = CBLB_Long(Ibuf(K))
                     Next
@@ -335,7 +335,7 @@ Module Module1
                     End If
                 Next
                 If Ktag > 0 Then
-                    FileGet(1, BSeek, 13 + Ktag + IX, )
+                    FileGet(1, BSeek, 13 + Ktag + IX)
                     JPG撮影日時 = ToStr(BSeek)
                 End If
                 FileClose(1)
@@ -358,7 +358,7 @@ Module Module1
                     Next
 
                     If Ktag > 0 Then
-                        FileGet(1, BSeek, 13 + Ktag + IX, )
+                        FileGet(1, BSeek, 13 + Ktag + IX)
                         JPG撮影日時 = ToStr(BSeek)
                     End If
 
