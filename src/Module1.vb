@@ -171,8 +171,8 @@ Module Module1
             JPG電柱No = ""
             Exit Function
         End If
-        Dim Xc As New VB6.FixedLengthString(4)
-        Dim Yc As New VB6.FixedLengthString(2)
+        Dim ExifMark As New VB6.FixedLengthString(4)
+        Dim ByteOrder As New VB6.FixedLengthString(2)
         JPG電柱No = "GPS情報なし"
         Dim JPG(1), JPG2(1) As Double
         Dim Ibuf(5) As Integer
@@ -180,96 +180,96 @@ Module Module1
 
         Dim ExifTag As Tag
         Dim GPSTag As Tag
-        Dim Ktag As Integer = 0
-        Dim B1, B3 As Integer
-        B1 = 0
+        Dim GPSPointer As Integer = 0
+        Dim LongitudePointer, LatitudePointer As Integer
+        LongitudePointer = 0
 
-        Dim Tgx As Short
+        Dim TagCount As Short
         ' File number 1 is fixed, so this call must not overlap with JPG撮影日時 or any other use of
         ' file 1.
         FileOpen(1, FName, OpenMode.Binary)
         Try
             '1.JPEG
 
-            FileGet(1, Xc.Value, 7)
-            If Xc.Value <> "Exif" Then
+            FileGet(1, ExifMark.Value, 7)
+            If ExifMark.Value <> "Exif" Then
                 FileClose(1)
                 Exit Function
             End If
             JPG電柱No = "Exif-GPS情報なし"
-            FileGet(1, Yc.Value, 13) '8で"II"になる
-            If Yc.Value = "II" Then
+            FileGet(1, ByteOrder.Value, 13) '8で"II"になる
+            If ByteOrder.Value = "II" Then
                 FileGet(1, ExifPointer, 17) '28で”MM”17
                 ' The entry count sits at 13 + offset, and the entries start 2 bytes later.
-                FileGet(1, Tgx, 17 + ExifPointer - 4)
-                For I = 0 To Tgx - 1
+                FileGet(1, TagCount, 17 + ExifPointer - 4)
+                For I = 0 To TagCount - 1
                     FileGet(1, ExifTag, 17 + ExifPointer - 2 + I * 12)
                     ' &H8825 is the GPS IFD pointer. Tags 2 and 4 are GPSLatitude and GPSLongitude.
                     If Sdd16(ExifTag.Tg(0)) = &H8825 Then
-                        Ktag = ExifTag.Dt(1)
+                        GPSPointer = ExifTag.Dt(1)
                     End If
                 Next
-                If Ktag > 0 Then
+                If GPSPointer > 0 Then
                     For I = 0 To 26
-                        FileGet(1, GPSTag, 15 + Ktag + I * 12)
+                        FileGet(1, GPSTag, 15 + GPSPointer + I * 12)
                         If Sdd16(GPSTag.Tg(0)) = 2 Then
-                            B3 = GPSTag.Dt(1)
+                            LatitudePointer = GPSTag.Dt(1)
                         ElseIf Sdd16(GPSTag.Tg(0)) = 4 Then
-                            B1 = GPSTag.Dt(1)
+                            LongitudePointer = GPSTag.Dt(1)
                             Exit For
                         End If
                     Next
                 End If
-                If B3 > 0 Then
-                    FileGet(1, Ibuf, 13 + B3)
+                If LatitudePointer > 0 Then
+                    FileGet(1, Ibuf, 13 + LatitudePointer)
                     ' Three rationals give degrees, minutes and seconds, e.g. 35/1 + 30/1/60 +
                     ' 1500/100/3600 = 35.5042.
                     JPG(0) = Ibuf(0) / Ibuf(1) + Ibuf(2) / Ibuf(3) / 60 + Ibuf(4) / Ibuf(5) / 3600
-                    FileGet(1, Ibuf, 13 + B1)
+                    FileGet(1, Ibuf, 13 + LongitudePointer)
                     JPG2(0) = Ibuf(0) / Ibuf(1) + Ibuf(2) / Ibuf(3) / 60 + Ibuf(4) / Ibuf(5) / 3600
                 Else
                     FileClose(1)
                     Exit Function
                 End If
-            ElseIf Yc.Value = "MM" Then
+            ElseIf ByteOrder.Value = "MM" Then
                 FileGet(1, ExifPointer, 17) '28で”MM”17
                 ' In "MM" files every value is big-endian, so each one is byte-swapped after reading.
                 ExifPointer = CBLB_Long(ExifPointer)
-                FileGet(1, Tgx, 17 + ExifPointer - 4)
-                Tgx = CBLB_Int(Tgx)
-                For I = 0 To Tgx - 1
+                FileGet(1, TagCount, 17 + ExifPointer - 4)
+                TagCount = CBLB_Int(TagCount)
+                For I = 0 To TagCount - 1
                     FileGet(1, ExifTag, 17 + ExifPointer - 2 + I * 12)
                     For K = 0 To 1
                         ExifTag.Tg(K) = CBLB_Int(ExifTag.Tg(K))
                         ExifTag.Dt(K) = CBLB_Long(ExifTag.Dt(K))
                     Next
                     If Sdd16(ExifTag.Tg(0)) = &H8825 Then
-                        Ktag = ExifTag.Dt(1)
+                        GPSPointer = ExifTag.Dt(1)
                     End If
                 Next
-                If Ktag > 0 Then
+                If GPSPointer > 0 Then
                     For I = 0 To 26
-                        FileGet(1, GPSTag, 15 + Ktag + I * 12)
+                        FileGet(1, GPSTag, 15 + GPSPointer + I * 12)
                         For K = 0 To 1
                             GPSTag.Tg(K) = CBLB_Int(GPSTag.Tg(K))
                             GPSTag.Dt(K) = CBLB_Long(GPSTag.Dt(K))
                         Next
                         If Sdd16(GPSTag.Tg(0)) = 2 Then
-                            B3 = GPSTag.Dt(1)
+                            LatitudePointer = GPSTag.Dt(1)
                         ElseIf Sdd16(GPSTag.Tg(0)) = 4 Then
-                            B1 = GPSTag.Dt(1)
+                            LongitudePointer = GPSTag.Dt(1)
                             Exit For
                         End If
                     Next
                 End If
-                If B3 > 0 Then
-                    FileGet(1, Ibuf, 13 + B3)
+                If LatitudePointer > 0 Then
+                    FileGet(1, Ibuf, 13 + LatitudePointer)
                     For K = 0 To 5
                         Ibuf(K) = CBLB_Long(Ibuf(K))
                     Next
 
                     JPG(0) = Ibuf(0) / Ibuf(1) + Ibuf(2) / Ibuf(3) / 60 + Ibuf(4) / Ibuf(5) / 3600
-                    FileGet(1, Ibuf, 13 + B1)
+                    FileGet(1, Ibuf, 13 + LongitudePointer)
                     For K = 0 To 5
                         Ibuf(K) = CBLB_Long(Ibuf(K))
                     Next
@@ -294,71 +294,71 @@ Module Module1
             JPG撮影日時 = ""
             Exit Function
         End If
-        Dim Xc As New VB6.FixedLengthString(4)
-        Dim Yc As New VB6.FixedLengthString(2)
+        Dim ExifMark As New VB6.FixedLengthString(4)
+        Dim ByteOrder As New VB6.FixedLengthString(2)
         Dim IX As Integer = 0
         JPG撮影日時 = "情報なし"
-        Dim Tgx As Short
+        Dim TagCount As Short
         Dim ExifPointer As Integer = 0
 
         Dim ExifTag As Tag
-        Dim Ktag As Integer = 0
+        Dim DatePointer As Integer = 0
         Dim BSeek(18) As Byte
         FileOpen(1, FName, OpenMode.Binary)
         Try
             '1.JPEG
-            FileGet(1, Xc.Value, 7)
-            If Xc.Value <> "Exif" Then
+            FileGet(1, ExifMark.Value, 7)
+            If ExifMark.Value <> "Exif" Then
                 ' The file time becomes the result when Exif data is missing. The second try skips 18
                 ' bytes, the size of a standard JFIF APP0 segment placed before APP1.
                 JPG撮影日時 = FileDateTime(FName)
                 IX = 18
-                FileGet(1, Xc.Value, 7 + IX)
-                If Xc.Value <> "Exif" Then
+                FileGet(1, ExifMark.Value, 7 + IX)
+                If ExifMark.Value <> "Exif" Then
                     FileClose(1)
                     Exit Function
                 End If
             End If
 
-            FileGet(1, Yc.Value, 13 + IX) '8で"II"になる
+            FileGet(1, ByteOrder.Value, 13 + IX) '8で"II"になる
 
-            If Yc.Value = "II" Then
+            If ByteOrder.Value = "II" Then
                 FileGet(1, ExifPointer, 17 + IX) '28で”MM”17
-                FileGet(1, Tgx, 17 + ExifPointer - 4 + IX)
-                For I = 0 To Tgx - 1
+                FileGet(1, TagCount, 17 + ExifPointer - 4 + IX)
+                For I = 0 To TagCount - 1
                     FileGet(1, ExifTag, 17 + ExifPointer - 2 + I * 12 + IX)
                     ' &H132 is the Exif DateTime tag, whose 20 bytes hold "YYYY:MM:DD hh:mm:ss" and a
                     ' NUL.
                     If Sdd16(ExifTag.Tg(0)) = &H132 Then
-                        Ktag = ExifTag.Dt(1)
+                        DatePointer = ExifTag.Dt(1)
                         Exit For
                     End If
                 Next
-                If Ktag > 0 Then
-                    FileGet(1, BSeek, 13 + Ktag + IX)
+                If DatePointer > 0 Then
+                    FileGet(1, BSeek, 13 + DatePointer + IX)
                     JPG撮影日時 = ToStr(BSeek)
                 End If
                 FileClose(1)
             Else
-                If Yc.Value = "MM" Then
+                If ByteOrder.Value = "MM" Then
 
                     FileGet(1, ExifPointer, 17 + IX) '28で”MM”17
                     ExifPointer = CBLB_Long(ExifPointer)
-                    FileGet(1, Tgx, 17 + ExifPointer - 4 + IX)
-                    Tgx = CBLB_Int(Tgx)
-                    For I = 0 To Tgx - 1
+                    FileGet(1, TagCount, 17 + ExifPointer - 4 + IX)
+                    TagCount = CBLB_Int(TagCount)
+                    For I = 0 To TagCount - 1
                         FileGet(1, ExifTag, 17 + ExifPointer - 2 + I * 12 + IX)
                         For K = 0 To 1
                             ExifTag.Tg(K) = CBLB_Int(ExifTag.Tg(K))
                             ExifTag.Dt(K) = CBLB_Long(ExifTag.Dt(K))
                         Next
                         If Sdd16(ExifTag.Tg(0)) = &H132 Then
-                            Ktag = ExifTag.Dt(1)
+                            DatePointer = ExifTag.Dt(1)
                         End If
                     Next
 
-                    If Ktag > 0 Then
-                        FileGet(1, BSeek, 13 + Ktag + IX)
+                    If DatePointer > 0 Then
+                        FileGet(1, BSeek, 13 + DatePointer + IX)
                         JPG撮影日時 = ToStr(BSeek)
                     End If
 
