@@ -174,7 +174,7 @@ Module Module1
         Dim ExifMark As New VB6.FixedLengthString(4)
         Dim ByteOrder As New VB6.FixedLengthString(2)
         JPG電柱No = "GPS情報なし"
-        Dim JPG(1), JPG2(1) As Double
+        Dim Latitude(1), Longitude(1) As Double
         Dim Ibuf(5) As Integer
         Dim ExifPointer As Integer = 0
 
@@ -224,9 +224,9 @@ Module Module1
                     FileGet(1, Ibuf, 13 + LatitudePointer)
                     ' Three rationals give degrees, minutes and seconds, e.g. 35/1 + 30/1/60 +
                     ' 1500/100/3600 = 35.5042.
-                    JPG(0) = Ibuf(0) / Ibuf(1) + Ibuf(2) / Ibuf(3) / 60 + Ibuf(4) / Ibuf(5) / 3600
+                    Latitude(0) = Ibuf(0) / Ibuf(1) + Ibuf(2) / Ibuf(3) / 60 + Ibuf(4) / Ibuf(5) / 3600
                     FileGet(1, Ibuf, 13 + LongitudePointer)
-                    JPG2(0) = Ibuf(0) / Ibuf(1) + Ibuf(2) / Ibuf(3) / 60 + Ibuf(4) / Ibuf(5) / 3600
+                    Longitude(0) = Ibuf(0) / Ibuf(1) + Ibuf(2) / Ibuf(3) / 60 + Ibuf(4) / Ibuf(5) / 3600
                 Else
                     FileClose(1)
                     Exit Function
@@ -268,12 +268,12 @@ Module Module1
                         Ibuf(K) = CBLB_Long(Ibuf(K))
                     Next
 
-                    JPG(0) = Ibuf(0) / Ibuf(1) + Ibuf(2) / Ibuf(3) / 60 + Ibuf(4) / Ibuf(5) / 3600
+                    Latitude(0) = Ibuf(0) / Ibuf(1) + Ibuf(2) / Ibuf(3) / 60 + Ibuf(4) / Ibuf(5) / 3600
                     FileGet(1, Ibuf, 13 + LongitudePointer)
                     For K = 0 To 5
                         Ibuf(K) = CBLB_Long(Ibuf(K))
                     Next
-                    JPG2(0) = Ibuf(0) / Ibuf(1) + Ibuf(2) / Ibuf(3) / 60 + Ibuf(4) / Ibuf(5) / 3600
+                    Longitude(0) = Ibuf(0) / Ibuf(1) + Ibuf(2) / Ibuf(3) / 60 + Ibuf(4) / Ibuf(5) / 3600
                 Else
                     FileClose(1)
                     Exit Function
@@ -282,11 +282,11 @@ Module Module1
         Finally
             FileClose(1)
         End Try
-        ' Both conversions must read the unconverted JPG(0) and JPG2(0), which is why the results
-        ' go to index 1.
-        JPG2(1) = 日本測地変換X(JPG(0), JPG2(0))
-        JPG(1) = 日本測地変換Y(JPG(0), JPG2(0))
-        JPG電柱No = DentyuNo(JPG2(1), JPG(1))
+        ' Both conversions must read the unconverted Latitude(0) and Longitude(0), which is why the
+        ' results go to index 1.
+        Longitude(1) = 日本測地変換X(Latitude(0), Longitude(0))
+        Latitude(1) = 日本測地変換Y(Latitude(0), Longitude(0))
+        JPG電柱No = DentyuNo(Longitude(1), Latitude(1))
 
     End Function
     Public Function JPG撮影日時(ByRef FName As String) As String
